@@ -5,9 +5,10 @@ Imports System.Text
 Imports System.Runtime.Serialization.Json
 
 Public Module ClientLicenceApi
-    Private Const Api As String = "https://licences.editeur.example/wp-json/renrodor-license/v1/licenses/"
-    Private Const ApiRoot As String = "https://licences.editeur.example/wp-json/"
-    Private Const PublicKeyUrl As String = "https://licences.editeur.example/wp-content/uploads/renrodor-license-public.pem"
+    Private ReadOnly ServerRoot As String = InformationsApplication.AdresseServeur("RENRODOR_SERVEUR_LICENCES", "https://licences.editeur.example/")
+    Private ReadOnly Api As String = ServerRoot & "wp-json/renrodor-license/v1/licenses/"
+    Private ReadOnly ApiRoot As String = ServerRoot & "wp-json/"
+    Private ReadOnly PublicKeyUrl As String = ServerRoot & "wp-content/uploads/renrodor-license-public.pem"
     Private Const PublicKeyFingerprint As String = "97FAABF63B782E85EA4A2CDBA307103B8DAA6CA352E278B5BFC7BD5D4688D6BB"
     Private Const ExpectedKid As String = "renrodor-preprod-test-alpha3-202608"
     Private Const ProductId As String = "renrodor-xml-generator"

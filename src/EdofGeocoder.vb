@@ -73,7 +73,7 @@ Public NotInheritable Class EdofGeocoder
         ' case share one entry.
         If cache.TryGetValue(q, cached) Then Return cached
 
-        Dim requestUri As New Uri("https://data.geopf.fr/geocodage/search?q=" & Uri.EscapeDataString(q) & "&limit=5")
+        Dim requestUri As New Uri(InformationsApplication.AdresseServeur("RENRODOR_BASE_ADRESSE", "https://data.geopf.fr/geocodage/search") & "?q=" & Uri.EscapeDataString(q) & "&limit=5")
         Dim response As HttpResponseMessage = Await http.GetAsync(requestUri, ct)
         Using response
             ' A non-success status throws to the caller, which decides what warning to report.

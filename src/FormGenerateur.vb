@@ -38,8 +38,8 @@ Public Class FormGenerateur
     Private richTextRuns As Dictionary(Of String, List(Of EdofHtmlConverter.TextRun)) =
         New Dictionary(Of String, List(Of EdofHtmlConverter.TextRun))(StringComparer.OrdinalIgnoreCase)
 
-    Private Const UrlAlerteSiret As String =
-        "https://www.editeur-catalogue.example/wp-json/generateur-xml-edof-renrodor/v1/alert-siret"
+    Private ReadOnly UrlAlerteSiret As String = InformationsApplication.AdresseServeur("RENRODOR_SERVEUR_ALERTE_SIRET",
+        "https://www.editeur-catalogue.example/wp-json/generateur-xml-edof-renrodor/v1/alert-siret")
 
     ''' <summary>
     ''' Milliseconds, used for both the connection timeout and the stream timeout.

@@ -18,6 +18,15 @@ Public Module InformationsApplication
         End Get
     End Property
 
+    ''' <summary>
+    ''' Adresse d'un serveur externe : la variable d'environnement nommée la remplace lorsqu'elle est
+    ''' renseignée, sinon l'adresse écrite dans le code s'applique.
+    ''' </summary>
+    Public Function AdresseServeur(nomVariable As String, adresseParDefaut As String) As String
+        Dim valeur = Environment.GetEnvironmentVariable(nomVariable)
+        Return If(String.IsNullOrWhiteSpace(valeur), adresseParDefaut, valeur.Trim())
+    End Function
+
     Public ReadOnly Property UserAgent As String
         Get
             Return "Generateur_XML_EDOF_RENRODOR/" & VersionCourante
