@@ -38,7 +38,7 @@ Public Module ClientLicenceApi
                     Return New ReponseSanteApi3Dis With {
                        .Ok = serverOk,
                        .Plugin = "RENRODOR License Platform",
-                       .Version = "API v1",
+                       .Version = "v1",
                        .Message = If(serverOk, "Serveur disponible.", "API non publiée.")}
                 End Using
             End Using
