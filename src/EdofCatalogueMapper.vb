@@ -201,6 +201,8 @@ Public NotInheritable Class EdofCatalogueMapper
         values("extra-info-libelle-voie-adresse_action_lieu_formation") = EdofJson.Str(address, "roadName")
         values("extra-info-accessibilite-bat-adresse_action_lieu_formation") = EdofJson.Str(address, "reducedMobilityAccessModalities")
         values("extra-info-conform-reglement-adresse_action_lieu_formation") = EdofJson.Bool01(address, "reducedMobilityAccessCompliant")
+        values("latitude-adresse_action_lieu_formation") = EdofJson.Str(address, "latitude")
+        values("longitude-adresse_action_lieu_formation") = EdofJson.Str(address, "longitude")
     End Sub
 
     Private Shared Sub MapInformationAddress(values As Dictionary(Of String, String), address As JObject)
@@ -213,6 +215,8 @@ Public NotInheritable Class EdofCatalogueMapper
         If String.IsNullOrWhiteSpace(complement) Then complement = EdofJson.Str(address, "additionalAddress")
         values("extra-info-complement-adresse_action_information") = complement
         values("extra-info-conformite-reglementaire-adresse_action_information") = EdofJson.Bool01(address, "reducedMobilityAccessCompliant")
+        values("latitude-adresse_action_information") = EdofJson.Str(address, "latitude")
+        values("longitude-adresse_action_information") = EdofJson.Str(address, "longitude")
     End Sub
 
     Private Shared Sub MapSessionAddress(values As Dictionary(Of String, String), address As JObject)
@@ -226,6 +230,8 @@ Public NotInheritable Class EdofCatalogueMapper
         values("extra-info-libelle-voie-adresse_session_inscription") = EdofJson.Str(address, "roadName")
         values("extra-info-accessibilite-bat-adresse_session_inscription") = EdofJson.Str(address, "reducedMobilityAccessModalities")
         values("extra-info-conformite-reglementaire-adresse_session_inscription") = EdofJson.Bool01(address, "reducedMobilityAccessCompliant")
+        values("latitude-adresse_session_inscription") = EdofJson.Str(address, "latitude")
+        values("longitude-adresse_session_inscription") = EdofJson.Str(address, "longitude")
     End Sub
 
     ''' <summary>

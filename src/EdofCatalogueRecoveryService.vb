@@ -4,6 +4,7 @@
 Public NotInheritable Class EdofCatalogueRecoveryService
     Private ReadOnly client As EdofCatalogueClient
     Private ReadOnly siret As String
+    Private ReadOnly geocoder As New EdofGeocoder()
 
     Public Sub New(c As EdofCatalogueClient, s As String)
         If c Is Nothing Then Throw New ArgumentNullException(NameOf(c))
@@ -16,11 +17,30 @@ Public NotInheritable Class EdofCatalogueRecoveryService
         Return id
     End Function
 
+    ''' <summary>
+    ''' Writes the address base's coordinates into an address that carries none (latitude,
+    ''' longitude, read back by EdofCatalogueMapper) and counts the outcome. An address-base failure
+    ''' leaves the address without coordinates and becomes a warning.
+    ''' </summary>
+    Private Async Function GeocodeAsync(address As Newtonsoft.Json.Linq.JObject, result As EdofRecoveryResult, ct As Threading.CancellationToken) As Task
+        If address Is Nothing OrElse Not String.IsNullOrWhiteSpace(EdofJson.Str(address, "latitude")) Then Return
+        Try
+            Dim coordinates = Await geocoder.FindAsync(address, ct)
+            If coordinates Is Nothing Then result.UngeocodedCount += 1 : Return
+            address("latitude") = coordinates.Latitude
+            address("longitude") = coordinates.Longitude
+            result.GeocodedCount += 1
+        Catch ex As Exception When Not ct.IsCancellationRequested
+            result.UngeocodedCount += 1
+            result.Warnings.Add("Adresse non géocodée (" & EdofGeocoder.BuildAddress(address) & ") : " & ex.Message)
+        End Try
+    End Function
+
     Public Async Function RecoverAsync(progress As IProgress(Of EdofProgressInfo), ct As Threading.CancellationToken) As Task(Of EdofRecoveryResult)
         Dim result As New EdofRecoveryResult()
         Dim formationIds As New List(Of String)()
         Dim seen As New HashSet(Of String)(StringComparer.Ordinal)
-        Dim page As Integer = 1
+        Dim page As Integer = 0
         ' -1 means no total has been announced. Each page may update it, and the last parsable
         ' value wins.
         Dim total As Integer = -1
@@ -82,6 +102,8 @@ Public NotInheritable Class EdofCatalogueRecoveryService
                 Dim actionDetail = Await client.GetJsonAsync(EdofApiRoutes.ActionDetail(siret, formationIds(fi), actionId), ct)
                 Dim actionObj = TryCast(actionDetail, Newtonsoft.Json.Linq.JObject)
                 RequiredId(actionObj, "action")
+                Await GeocodeAsync(EdofJson.Obj(actionObj, "trainingAddress"), result, ct)
+                Await GeocodeAsync(EdofJson.Obj(actionObj, "informationAddress"), result, ct)
                 ' Counted before its sessions are read, so actions without sessions are included.
                 result.ActionCount += 1
                 Dim sessionsReply = Await client.GetJsonAsync(EdofApiRoutes.Sessions(siret, formationIds(fi), actionId), ct)
@@ -96,6 +118,7 @@ Public NotInheritable Class EdofCatalogueRecoveryService
                     Dim sessionDetail = Await client.GetJsonAsync(EdofApiRoutes.SessionDetail(siret, formationIds(fi), actionId, sessionId), ct)
                     Dim sessionObj = TryCast(sessionDetail, Newtonsoft.Json.Linq.JObject)
                     RequiredId(sessionObj, "session")
+                    Await GeocodeAsync(EdofJson.Obj(sessionObj, "subscriptionAddress"), result, ct)
                     result.Items.Add(New EdofRecoveryItem() With {.Formation = formationObj, .Action = actionObj, .Session = sessionObj})
                     result.SessionCount += 1
                 Next
