@@ -7,6 +7,10 @@ Public Class RecuperationTests
     Private Const Siret As String = "12345678901234"
     Private Shared ReadOnly Modele As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Ressources", "Modele_Catalogue_EDOF_RENRODOR.xlsx")
 
+    Public Sub New()
+        Serveurs.Demarrer()
+    End Sub
+
     Private Shared Function Catalogue(nombreFormations As Integer) As JObject
         Return New JObject(New JProperty("trainings", New JArray(Enumerable.Range(1, nombreFormations).Select(Function(i) New JObject(New JProperty("shortId", "F" & i.ToString()))))))
     End Function
@@ -15,7 +19,7 @@ Public Class RecuperationTests
     Public Async Function ChaineDepuisUnBearerCapture() As Task
         ' Le Bearer capturé a expiré : EDOF le refuse, et le renouvellement (le navigateur
         ' rechargé) fournit celui qu'EDOF attend désormais.
-        Dim api As New ApiEdofPrivee("Bearer renouvele")
+        Dim api As New Stubs.ApiEdofPrivee("Bearer renouvele")
         Dim auth As New EdofAuthContext("Bearer capture", Siret)
         Dim renouvellements As Integer = 0
         Dim resultat As EdofRecoveryResult
@@ -52,9 +56,9 @@ Public Class RecuperationTests
                 Assert.Equal("Maîtriser les tableaux croisés et les formules.", objectif.GetString())
                 Assert.True(objectif.GetRichText().Single(Function(r) r.Text = "tableaux croisés").Bold)
                 Dim coordonnees = Function(ligne As Integer, adresse As String) cellule(ligne, "latitude-adresse_" & adresse).GetString() & " " & cellule(ligne, "longitude-adresse_" & adresse).GetString()
-                Assert.Equal("48.849 2.3072", coordonnees(2, "action_lieu_formation"))
+                Assert.Equal("48.86911 2.33139", coordonnees(2, "action_lieu_formation"))
                 Assert.Equal(" ", coordonnees(2, "action_information"))
-                Assert.Equal("48.849 2.3072", coordonnees(2, "session_inscription"))
+                Assert.Equal("48.86911 2.33139", coordonnees(2, "session_inscription"))
                 Assert.Equal("45.757814 4.832011", coordonnees(3, "action_lieu_formation"))
             End Using
         Finally
@@ -64,7 +68,7 @@ Public Class RecuperationTests
 
     <Fact>
     Public Async Function ClientRenouvelleOuAbandonneSelonLaReponse() As Task
-        Dim api As New ApiEdofPrivee("Bearer en cours", Catalogue(1))
+        Dim api As New Stubs.ApiEdofPrivee("Bearer en cours", Catalogue(1))
         Dim auth As New EdofAuthContext("Bearer perime", Siret)
         Dim renouvellements As Integer = 0
         ' 401 : un renouvellement qui n'apporte pas de nouveau Bearer met fin à la session.
@@ -99,7 +103,7 @@ Public Class RecuperationTests
     <InlineData(1, 0, "Pagination EDOF incohérente.")>
     <InlineData(0, 1, "Nombre total de formations EDOF incohérent.")>
     Public Async Function PaginationSArreteOuSignaleLIncoherence(total As Integer, nombreFormations As Integer, erreur As String) As Task
-        Dim api As New ApiEdofPrivee("Bearer en cours", Catalogue(nombreFormations)) With {.TotalAnnonce = If(total < 0, CType(Nothing, Integer?), total)}
+        Dim api As New Stubs.ApiEdofPrivee("Bearer en cours", Catalogue(nombreFormations)) With {.TotalAnnonce = If(total < 0, CType(Nothing, Integer?), total)}
         Using client As New EdofCatalogueClient(New EdofAuthContext("Bearer en cours", Siret), api)
             Dim recuperation = New EdofCatalogueRecoveryService(client, Siret).RecoverAsync(Nothing, Threading.CancellationToken.None)
             If erreur Is Nothing Then
