@@ -34,8 +34,10 @@ Public Class RecuperationTests
         Try
             Dim lignes = EdofWorkbookExporter.Export(Modele, sortie, resultat, auth.Siret)
 
+            ' La première page, refusée, est redemandée avec le nouveau Bearer ; la seconde commence à
+            ' l'indice 10.
             Assert.Equal(1, renouvellements)
-            Assert.Equal({"0", "10"}, api.Requetes.Where(Function(r) r.Contains("/organisms/")).Select(Function(r) r.Split("="c, "&"c)(1)))
+            Assert.Equal({"0", "0", "10"}, api.Requetes.Where(Function(r) r.Contains("/organisms/")).Select(Function(r) r.Split("="c, "&"c)(1)))
             ' F01 : A1 avec sa session S1, A2 sans session ; F02 à F11 sans action.
             Assert.Equal({11, 2, 1, 12, 12}, {resultat.FormationCount, resultat.ActionCount, resultat.SessionCount, resultat.Items.Count, lignes})
             ' Lieu de formation et inscription de A1 résolus, information de A1 non résolue ; le
@@ -113,6 +115,22 @@ Public Class RecuperationTests
             End If
         End Using
         Assert.Equal(1, api.Requetes.Count)
+    End Function
+
+    <Fact>
+    Public Async Function PanneDeLaBaseAdresseDevientAvertissement() As Task
+        Dim api As New Stubs.ApiEdofPrivee("Bearer en cours", JObject.Parse("{trainings: [{shortId: 'F1', actions: [{shortId: 'A1', trainingAddress: {number: '12', roadName: 'rue de la Paix', zipCode: '75002', city: 'Paris'}}]}]}"))
+        Dim adresseBase = Environment.GetEnvironmentVariable("RENRODOR_BASE_ADRESSE")
+        Environment.SetEnvironmentVariable("RENRODOR_BASE_ADRESSE", adresseBase & "/absente")
+        Try
+            Using client As New EdofCatalogueClient(New EdofAuthContext("Bearer en cours", Siret), api)
+                Dim resultat = Await New EdofCatalogueRecoveryService(client, Siret).RecoverAsync(Nothing, Threading.CancellationToken.None)
+                Assert.Equal({1, 0, 1}, {resultat.Items.Count, resultat.GeocodedCount, resultat.UngeocodedCount})
+                Assert.StartsWith("Adresse non géocodée (12 rue de la Paix 75002 Paris) : ", resultat.Warnings.Single())
+            End Using
+        Finally
+            Environment.SetEnvironmentVariable("RENRODOR_BASE_ADRESSE", adresseBase)
+        End Try
     End Function
 
     <Fact>
