@@ -9,9 +9,12 @@ Public Class GenerationTests
     Private Const Prive As Reflection.BindingFlags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance
     Private Shared ReadOnly Lheo As XNamespace = "http://www.lheo.org/2.2"
     Private ReadOnly dossier As String = Path.Combine(Path.GetTempPath(), "generation-" & Guid.NewGuid().ToString("N"))
-    Private ReadOnly formulaire As New FormGenerateur()
+    Private ReadOnly formulaire As FormGenerateur
 
     Public Sub New()
+        ' Le formulaire lit l'adresse du serveur d'alerte SIRET à sa création : serveurs d'abord.
+        Serveurs.Demarrer()
+        formulaire = New FormGenerateur()
         Directory.CreateDirectory(dossier)
         GestionLicence.EnregistrerSiret(SiretEnregistre)
     End Sub
@@ -113,6 +116,28 @@ Public Class GenerationTests
         Assert.Equal({"resume-contenu", "blocs-competences", "blocs-modifiables"}, extras.Select(Function(e) e.Attribute("info").Value))
         Assert.Equal({"RNCP34567BC01", "RNCP34567BC02"}, extras(1).Elements().Select(Function(e) e.Value))
         Assert.Equal("B12", formations(1).Descendants(Lheo + "extra").Single(Function(e) e.Attribute("info").Value = "categorisation-offre").Value)
+    End Sub
+
+    <Fact>
+    Public Sub SiretDifferentAlerteLeServeur()
+        Dim alertes = Serveurs.Remplacants.AlerteSiret.Alertes
+        Dim nombreAvant = alertes.Count
+        Dim excel = Classeur(Nothing, Ligne("F-1", "A-1", "S-1", "siret_formation", "11122233300044"))
+        Dim sortie = Path.Combine(dossier, "catalogue.xml")
+
+        Dim resultat = Generer(excel, Enregistrer(sortie), Dialogues.Repondre(DialogResult.OK))
+
+        Assert.Contains("CONTRÔLE SIRET : ALERTE", resultat.Rapport)
+        Assert.Contains("ALERTE SERVEUR RENRODOR : TRANSMISE" & Environment.NewLine & "Alerte SIRET enregistrée par le serveur de remplacement.", resultat.Rapport)
+        Assert.StartsWith("Alerte SIRET : Le XML a été généré et il est conforme au XSD EDOF,", resultat.Messages.Single())
+        Assert.Contains("Une alerte a été transmise au serveur RENRODOR.", resultat.Messages.Single())
+        Assert.Equal(nombreAvant + 1, alertes.Count)
+        Dim alerte = alertes.Last()
+        Assert.Equal(GestionLicence.ObtenirIdentifiantInstallation(), alerte("installation_id"))
+        Assert.Equal(SiretEnregistre, alerte("siret_reference"))
+        Assert.Equal("11122233300044", alerte("sirets_xml"))
+        Assert.Equal("catalogue.xml", alerte("file_name"))
+        Assert.Equal("Essai gratuit actif", alerte("license_type"))
     End Sub
 
     <Theory>

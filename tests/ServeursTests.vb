@@ -2,8 +2,8 @@ Imports System.Reflection
 
 ''' <summary>
 ''' Les trois travaux qui joignent un serveur externe, menés contre les serveurs de remplacement
-''' (stubs/) : activation de licence, test de l'API du diagnostic, alerte SIRET du générateur ; puis
-''' les branches de refus et de serveur injoignable.
+''' (stubs/) : activation de licence, test de l'API du diagnostic ; puis les branches de refus et de
+''' serveur injoignable (l'alerte SIRET transmise est essayée par GenerationTests).
 ''' </summary>
 Public Class ServeursTests
 
@@ -70,24 +70,6 @@ Public Class ServeursTests
             Return transmise
         End Using
     End Function
-
-    <Fact>
-    Public Sub AlerteSiretTransmiseEtRecueParLeServeur()
-        Dim alertes = Serveurs.Remplacants.AlerteSiret.Alertes
-        Dim nombreAvant = alertes.Count
-        Dim rapport = ""
-
-        Assert.True(EnvoyerAlerte("12345678901234", rapport))
-
-        Assert.Equal("Alerte SIRET enregistrée par le serveur de remplacement.", rapport)
-        Assert.Equal(nombreAvant + 1, alertes.Count)
-        Dim alerte = alertes.Last()
-        Assert.Equal(GestionLicence.ObtenirIdentifiantInstallation(), alerte("installation_id"))
-        Assert.Equal("12345678901234", alerte("siret_reference"))
-        Assert.Equal("98765432109876", alerte("sirets_xml"))
-        Assert.Equal("catalogue_edof.xml", alerte("file_name"))
-        Assert.Equal("Essai gratuit actif", alerte("license_type"))
-    End Sub
 
     ''' <summary>
     ''' Sans SIRET de référence, le serveur refuse l'alerte (HTTP 400 et JSON ok false) ; sur un port
