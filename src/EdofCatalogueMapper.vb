@@ -140,8 +140,8 @@ Public NotInheritable Class EdofCatalogueMapper
         End If
 
         values("numero_session") = EdofJson.Str(session, "shortId")
-        values("datemaj_session") = DateYmd(action, "modificationDate")
-        values("datecrea_session") = DateYmd(action, "creationDate")
+        values("datemaj_session") = DateYmd(session, "modificationDate")
+        values("datecrea_session") = DateYmd(session, "creationDate")
         values("datedebut_session") = DateYmd(session, "beginDate")
         values("datefin_session") = DateYmd(session, "endDate")
         values("etat-recrutement_session") = EdofJson.Str(session, "recruitmentStatusCode")

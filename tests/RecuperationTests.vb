@@ -51,6 +51,7 @@ Public Class RecuperationTests
                 End Using
                 Dim cellule = Function(ligne As Integer, entete As String) feuille.Cell(ligne, feuille.Row(1).CellsUsed().First(Function(c) c.GetString() = entete).Address.ColumnNumber)
                 Assert.Equal({"F01", "A1", "S1"}, {cellule(2, "numero_formation").GetString(), cellule(2, "numero_action").GetString(), cellule(2, "numero_session").GetString()})
+                Assert.Equal({"20240603", "20241002"}, {cellule(2, "datemaj_action").GetString(), cellule(2, "datemaj_session").GetString()})
                 Assert.Equal({"F01", "A2", ""}, {cellule(3, "numero_formation").GetString(), cellule(3, "numero_action").GetString(), cellule(3, "numero_session").GetString()})
                 Assert.Equal({"F02", "", "F11"}, {cellule(4, "numero_formation").GetString(), cellule(4, "numero_action").GetString(), cellule(13, "numero_formation").GetString()})
                 Dim objectif = cellule(2, "objectif_formation")
