@@ -11,8 +11,8 @@ Public Class FormAccueil
     'Description : Vérifie une fois la licence annuelle auprès du serveur, puis affiche l'état local.
     Private Sub FormAccueil_Load(sender As Object, e As EventArgs) Handles MyBase.Load
 
-        If GestionLicence.AUneLicenceAnnuelleLocale() AndAlso
-           GestionLicence.ObtenirEtatLicence().Statut = StatutLicenceLocale.LicenceAnnuelleActive Then
+        ' Seule une licence annuelle enregistrée peut être à l'état LicenceAnnuelleActive.
+        If GestionLicence.ObtenirEtatLicence().Statut = StatutLicenceLocale.LicenceAnnuelleActive Then
 
             Dim reponse As ReponseLicenceApi = ClientLicenceApi.VerifierLicence(
                 GestionLicence.ObtenirCleLicenceAnnuelle(),
