@@ -209,7 +209,7 @@ Public NotInheritable Class EdofCatalogueClient
                     response.EnsureSuccessStatusCode()
                     Dim responseBody = Await response.Content.ReadAsStringAsync()
                     Try
-                        Return JToken.Parse(responseBody)
+                        Return Newtonsoft.Json.JsonConvert.DeserializeObject(Of JToken)(responseBody, New Newtonsoft.Json.JsonSerializerSettings With {.DateParseHandling = Newtonsoft.Json.DateParseHandling.None})
                     Catch ex As Exception
                         Throw New InvalidOperationException("La structure de la réponse EDOF est invalide.", ex)
                     End Try

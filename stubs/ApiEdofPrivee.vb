@@ -24,7 +24,7 @@ Public Class ApiEdofPrivee
         Me.Bearer = bearer
         If catalogue Is Nothing Then
             Using flux = GetType(ApiEdofPrivee).Assembly.GetManifestResourceStream("catalogue-edof.json"), lecteur As New IO.StreamReader(flux)
-                catalogue = JObject.Parse(lecteur.ReadToEnd())
+                catalogue = Newtonsoft.Json.JsonConvert.DeserializeObject(Of JObject)(lecteur.ReadToEnd(), New Newtonsoft.Json.JsonSerializerSettings With {.DateParseHandling = Newtonsoft.Json.DateParseHandling.None})
             End Using
         End If
         formations = DirectCast(catalogue("trainings"), JArray)

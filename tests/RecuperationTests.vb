@@ -31,6 +31,9 @@ Public Class RecuperationTests
             resultat = Await New EdofCatalogueRecoveryService(client, auth.Siret).RecoverAsync(Nothing, Threading.CancellationToken.None)
         End Using
         Dim sortie = Path.Combine(Path.GetTempPath(), "Catalogue_EDOF_recupere_" & Guid.NewGuid().ToString("N") & ".xlsx")
+        ' Le classeur est écrit sous la culture des utilisateurs.
+        Dim culture = Globalization.CultureInfo.CurrentCulture
+        Globalization.CultureInfo.CurrentCulture = New Globalization.CultureInfo("fr-FR")
         Try
             Dim lignes = EdofWorkbookExporter.Export(Modele, sortie, resultat, auth.Siret)
 
@@ -51,7 +54,8 @@ Public Class RecuperationTests
                 End Using
                 Dim cellule = Function(ligne As Integer, entete As String) feuille.Cell(ligne, feuille.Row(1).CellsUsed().First(Function(c) c.GetString() = entete).Address.ColumnNumber)
                 Assert.Equal({"F01", "A1", "S1"}, {cellule(2, "numero_formation").GetString(), cellule(2, "numero_action").GetString(), cellule(2, "numero_session").GetString()})
-                Assert.Equal({"20240603", "20241002"}, {cellule(2, "datemaj_action").GetString(), cellule(2, "datemaj_session").GetString()})
+                ' Chaque date garde le jour écrit dans son propre décalage (minuit à +01:00 pour le début de session).
+                Assert.Equal({"20240115", "20240603", "20241002", "20250310"}, {cellule(2, "datecrea_formation").GetString(), cellule(2, "datemaj_action").GetString(), cellule(2, "datemaj_session").GetString(), cellule(2, "datedebut_session").GetString()})
                 Assert.Equal({"F01", "A2", ""}, {cellule(3, "numero_formation").GetString(), cellule(3, "numero_action").GetString(), cellule(3, "numero_session").GetString()})
                 Assert.Equal({"F02", "", "F11"}, {cellule(4, "numero_formation").GetString(), cellule(4, "numero_action").GetString(), cellule(13, "numero_formation").GetString()})
                 Dim objectif = cellule(2, "objectif_formation")
@@ -66,6 +70,7 @@ Public Class RecuperationTests
             End Using
         Finally
             File.Delete(sortie)
+            Globalization.CultureInfo.CurrentCulture = culture
         End Try
     End Function
 
