@@ -133,20 +133,19 @@ Public NotInheritable Class EdofCatalogueClient
         Dim delay As TimeSpan
         SyncLock pacingSync
             Dim nowUtc As DateTimeOffset = DateTimeOffset.UtcNow
-            ' Spaces request starts, not completions, by the current interval.
+            ' Spaces request starts, not completions, by the current interval; the start is
+            ' reserved here, so concurrent calls take successive slots.
             Dim nextAllowedUtc As DateTimeOffset = lastRequestStartedUtc.AddMilliseconds(requestIntervalMilliseconds)
             If nextAllowedUtc > nowUtc Then
                 delay = nextAllowedUtc - nowUtc
             Else
                 delay = TimeSpan.Zero
             End If
+            lastRequestStartedUtc = nowUtc + delay
         End SyncLock
         If delay > TimeSpan.Zero Then
             Await Task.Delay(delay, cancellationToken)
         End If
-        SyncLock pacingSync
-            lastRequestStartedUtc = DateTimeOffset.UtcNow
-        End SyncLock
     End Function
 
     Public Async Function GetJsonAsync(uri As Uri, cancellationToken As CancellationToken) As Task(Of JToken)

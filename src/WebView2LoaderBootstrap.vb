@@ -54,8 +54,9 @@ Public NotInheritable Class WebView2LoaderBootstrap
                 Dim loaderPath As String = Path.Combine(loaderFolder, "WebView2Loader.dll")
 
                 Directory.CreateDirectory(loaderFolder)
-                ' Overwrites any existing copy; if the file is in use elsewhere, the write
-                ' fails and the method returns False.
+                ' Keeps an identical existing copy, which another instance may hold loaded;
+                ' any other copy is overwritten, and if it is in use the write fails and the
+                ' method returns False.
                 ExtractEmbeddedLoader(resourceName, loaderPath)
                 ' Must run before the first WebView2 environment is created in this process.
                 CoreWebView2Environment.SetLoaderDllFolderPath(loaderFolder)
@@ -91,8 +92,14 @@ Public NotInheritable Class WebView2LoaderBootstrap
                 Throw New FileNotFoundException("Le chargeur WebView2 embarqué est introuvable pour " & resourceName & ".")
             End If
 
+            Dim loaderBytes As New MemoryStream()
+            resourceStream.CopyTo(loaderBytes)
+            If File.Exists(loaderPath) AndAlso File.ReadAllBytes(loaderPath).SequenceEqual(loaderBytes.ToArray()) Then
+                Return
+            End If
+
             Using destinationStream As New FileStream(loaderPath, FileMode.Create, FileAccess.Write, FileShare.None)
-                resourceStream.CopyTo(destinationStream)
+                loaderBytes.WriteTo(destinationStream)
             End Using
         End Using
     End Sub

@@ -55,7 +55,7 @@ Public Class RecuperationTests
                 Dim cellule = Function(ligne As Integer, entete As String) feuille.Cell(ligne, feuille.Row(1).CellsUsed().First(Function(c) c.GetString() = entete).Address.ColumnNumber)
                 Assert.Equal({"F01", "A1", "S1"}, {cellule(2, "numero_formation").GetString(), cellule(2, "numero_action").GetString(), cellule(2, "numero_session").GetString()})
                 ' Chaque date garde le jour écrit dans son propre décalage (minuit à +01:00 pour le début de session).
-                Assert.Equal({"20240115", "20240603", "20241002", "20250310"}, {cellule(2, "datecrea_formation").GetString(), cellule(2, "datemaj_action").GetString(), cellule(2, "datemaj_session").GetString(), cellule(2, "datedebut_session").GetString()})
+                Assert.Equal({"20240115", "20240603", "20250214", "20241002", "20250310"}, {cellule(2, "datecrea_formation").GetString(), cellule(2, "datemaj_action").GetString(), cellule(2, "date-information_action").GetString(), cellule(2, "datemaj_session").GetString(), cellule(2, "datedebut_session").GetString()})
                 Assert.Equal({"F01", "A2", ""}, {cellule(3, "numero_formation").GetString(), cellule(3, "numero_action").GetString(), cellule(3, "numero_session").GetString()})
                 Assert.Equal({"F02", "", "F11"}, {cellule(4, "numero_formation").GetString(), cellule(4, "numero_action").GetString(), cellule(13, "numero_formation").GetString()})
                 Dim objectif = cellule(2, "objectif_formation")
@@ -166,6 +166,21 @@ Public Class RecuperationTests
         valeurs = EdofCatalogueMapper.Map(New EdofRecoveryItem With {.Formation = JObject.Parse("{codeReferentiel: 'autre', codeReconnaissance: '9'}"), .Action = JObject.Parse("{tvaHT0: '10', tvaHT20: '100'}")}, Siret, avertissements)
         Assert.False(valeurs.Keys.Any(Function(k) k.StartsWith("code_") OrElse k.Contains("tva") OrElse k.Contains("pedogogie")))
         Assert.Equal("Plusieurs taux de TVA actifs : cellules TVA laissées vides.", avertissements.Last())
+    End Sub
+
+    <Fact>
+    Public Sub ChargeurWebView2DejaExtraitParUneAutreInstance()
+        ' Une première instance a extrait le chargeur et le tient chargé : la seconde le trouve
+        ' verrouillé, identique à celui qu'elle embarque.
+        Dim architecture = If(IntPtr.Size = 8, "win-x64", "win-x86")
+        Dim dossier = Path.Combine(Path.GetTempPath(), "RENRODOR-WebView2Loader", "1.0.4078.44", architecture)
+        Directory.CreateDirectory(dossier)
+        Using ressource = GetType(WebView2LoaderBootstrap).Assembly.GetManifestResourceStream("WebView2Loader." & architecture & ".dll"), copie As New FileStream(Path.Combine(dossier, "WebView2Loader.dll"), FileMode.Create)
+            ressource.CopyTo(copie)
+        End Using
+        Using charge As New FileStream(Path.Combine(dossier, "WebView2Loader.dll"), FileMode.Open, FileAccess.Read, FileShare.Read)
+            Assert.True(WebView2LoaderBootstrap.EnsureLoaderReady(), WebView2LoaderBootstrap.LastDiagnostic)
+        End Using
     End Sub
 
     <Fact>
