@@ -225,13 +225,13 @@ Public Class FormGenerateur
 
                 ' Only the first child of the template root serves as the model for the generated
                 ' elements; any further children are ignored.
-                Dim modeleRan = templateRoot.Elements().FirstOrDefault()
+                Dim modeleBloc = templateRoot.Elements().FirstOrDefault()
 
-                If modeleRan Is Nothing Then
+                If modeleBloc Is Nothing Then
                     Throw New InvalidOperationException("Le modèle XML ne contient pas le bloc attendu sous l'élément racine.")
                 End If
 
-                Dim nouvellesBalises = GenererElements(modeleRan, lignes, headers)
+                Dim nouvellesBalises = GenererElements(modeleBloc, lignes, headers)
 
                 ' La racine est régénérée : seuls les attributs classiques sont reportés,
                 ' les déclarations d'espace de noms sont ignorées.
@@ -318,7 +318,7 @@ Public Class FormGenerateur
             End Using
 
             ' Encodage imposé : ISO-8859-1 (page de codes 28591).
-            Dim encoding1252 As Encoding =
+            Dim encodageIso88591 As Encoding =
                 Encoding.GetEncoding(
                     28591,
                     EncoderFallback.ExceptionFallback,
@@ -328,7 +328,7 @@ Public Class FormGenerateur
             ' the file uses CRLF throughout.
             Dim settings As New XmlWriterSettings With {
                 .Indent = True,
-                .Encoding = encoding1252,
+                .Encoding = encodageIso88591,
                 .NewLineChars = vbCrLf,
                 .NewLineHandling = NewLineHandling.Replace,
                 .OmitXmlDeclaration = False
@@ -1143,7 +1143,7 @@ Public Class FormGenerateur
 
     Private Sub ValiderEncodageIso88591(root As XElement, erreurs As List(Of String))
 
-        Dim encoding1252 As Encoding =
+        Dim encodageIso88591 As Encoding =
             Encoding.GetEncoding(
                 28591,
                 EncoderFallback.ExceptionFallback,
@@ -1155,7 +1155,7 @@ Public Class FormGenerateur
 
             Try
 
-                encoding1252.GetBytes(texte.Value)
+                encodageIso88591.GetBytes(texte.Value)
 
             Catch ex As EncoderFallbackException
 
