@@ -1,5 +1,5 @@
 ''' <summary>
-''' Parcourt les endpoints E1/E2/E3 du module catalogue EDOF pour récupérer les formations, actions et sessions exposées pour le SIRET connecté.
+''' Parcourt les endpoints du module catalogue EDOF pour récupérer les formations, actions et sessions exposées pour le SIRET connecté.
 ''' </summary>
 Public NotInheritable Class EdofCatalogueRecoveryService
     Private ReadOnly client As EdofCatalogueClient
@@ -40,13 +40,13 @@ Public NotInheritable Class EdofCatalogueRecoveryService
         Dim result As New EdofRecoveryResult()
         Dim formationIds As New List(Of String)()
         Dim seen As New HashSet(Of String)(StringComparer.Ordinal)
-        Dim page As Integer = 0
+        Dim firstElementIndex As Integer = 0
         ' -1 means no total has been announced. Each page may update it, and the last parsable
         ' value wins.
         Dim total As Integer = -1
         Dim guard As Integer = 0
         Do
-            Dim reply = Await client.GetJsonAsync(EdofApiRoutes.Trainings(siret, page, 10), ct)
+            Dim reply = Await client.GetJsonAsync(EdofApiRoutes.Trainings(siret, firstElementIndex, 10), ct)
             Dim obj = TryCast(reply, Newtonsoft.Json.Linq.JObject)
             If obj Is Nothing Then Throw New InvalidOperationException("La liste des formations EDOF est invalide.")
             Dim trainings = TryCast(obj("trainings"), Newtonsoft.Json.Linq.JArray)
@@ -66,7 +66,7 @@ Public NotInheritable Class EdofCatalogueRecoveryService
             If total < 0 AndAlso trainings.Count < 10 Then Exit Do
             ' An empty page while more entries are expected would otherwise loop forever.
             If trainings.Count = 0 Then Throw New InvalidOperationException("Pagination EDOF incohérente.")
-            page += 10
+            firstElementIndex += 10
             guard += 1
             ' After 1000 pages the loop stops; the check below then throws if the announced total
             ' was not reached.
