@@ -69,8 +69,8 @@ Public NotInheritable Class EdofCatalogueClient
         ' Only HTTPS to this exact host (case-insensitive) with this path prefix (case-sensitive)
         ' is accepted.
         If uri Is Nothing OrElse uri.Scheme <> Uri.UriSchemeHttps OrElse
-           Not String.Equals(uri.Host, "of.moncompteformation.gouv.fr", StringComparison.OrdinalIgnoreCase) OrElse
-           Not uri.AbsolutePath.StartsWith("/edof-api/v1/api/private/", StringComparison.Ordinal) Then
+           Not String.Equals(uri.Host, EdofApiRoutes.Host, StringComparison.OrdinalIgnoreCase) OrElse
+           Not uri.AbsolutePath.StartsWith(EdofApiRoutes.PrivatePrefix, StringComparison.Ordinal) Then
             Throw New SecurityException("Route EDOF refusée.")
         End If
     End Sub

@@ -151,8 +151,8 @@ Public Class FormRecuperationCatalogueEdof
         Dim requestUri As Uri = Nothing
         If Not Uri.TryCreate(e.Request.Uri, UriKind.Absolute, requestUri) Then Exit Sub
         If requestUri.Scheme <> Uri.UriSchemeHttps Then Exit Sub
-        If Not String.Equals(requestUri.Host, "of.moncompteformation.gouv.fr", StringComparison.OrdinalIgnoreCase) Then Exit Sub
-        If Not requestUri.AbsolutePath.StartsWith("/edof-api/v1/api/private/", StringComparison.Ordinal) Then Exit Sub
+        If Not String.Equals(requestUri.Host, EdofApiRoutes.Host, StringComparison.OrdinalIgnoreCase) Then Exit Sub
+        If Not requestUri.AbsolutePath.StartsWith(EdofApiRoutes.PrivatePrefix, StringComparison.Ordinal) Then Exit Sub
 
         Dim authorization As String = Nothing
         Try
