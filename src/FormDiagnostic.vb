@@ -152,7 +152,7 @@ Public Class FormDiagnostic
 
         Select Case etat.Statut
             Case StatutLicenceLocale.EssaiActif
-                Return "Essai gratuit " & 15.ToString() & " jours"
+                Return "Essai gratuit " & GestionLicence.DureeEssaiJours.ToString() & " jours"
             Case StatutLicenceLocale.EssaiExpire
                 Return "Essai gratuit terminé"
             Case Else
