@@ -120,12 +120,12 @@ Public Class FormLicence
         Try
             ' UseShellExecute hands the URL to the default browser.
             Process.Start(New ProcessStartInfo() With {
-                .FileName = "https://www.renrodor-formation.fr/convertisseur-xml/",
+                .FileName = GestionLicence.UrlAchat,
                 .UseShellExecute = True
             })
         Catch ex As Exception
             MessageBox.Show("Impossible d'ouvrir la page d'achat." & vbCrLf & vbCrLf &
-                            "https://www.renrodor-formation.fr/convertisseur-xml/" & vbCrLf & vbCrLf & ex.Message,
+                            GestionLicence.UrlAchat & vbCrLf & vbCrLf & ex.Message,
                             "Ouverture du site impossible", MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
     End Sub
